@@ -26,7 +26,7 @@ Public Class Wallpaper
     Private disposed As Boolean
 
     Private Declare Auto Function SystemParametersInfo Lib "user32.dll" (ByVal uAction As Integer, ByVal uParam As Integer, ByVal lpvParam As String, ByVal fuWinIni As Integer) As Integer
-    Private Declare Function FindWindow Lib "user32.dll" Alias "FindWindowA" (ByVal lpClassName As String, ByVal lpWindowName As String) As IntPtr
+    Private Declare Function FindWindow Lib "user32.dll" Alias "FindWindowA" (<MarshalAs(UnmanagedType.LPStr)> ByVal lpClassName As String, ByVal lpWindowName As String) As IntPtr
     Private Declare Function FindWindowEx Lib "user32.dll" Alias "FindWindowExA" (ByVal hwndParent As IntPtr, ByVal hwndChild As IntPtr, ByVal lpClassName As String, ByVal lpWindowName As String) As IntPtr
     Private Declare Function mciSendString Lib "winmm.dll" Alias "mciSendStringA" (ByVal lpstrCommand As String, ByVal lpstrReturnString As String, ByVal uReturnLength As Integer, ByVal hwndCallback As Integer) As Integer
     Private Declare Function GetWindowRect Lib "user32.dll" Alias "GetWindowRect" (ByVal hwnd As Integer, ByRef lpRect As Rect) As Integer
@@ -277,7 +277,6 @@ Public Class Wallpaper
         Dim strFile As String                   ' Long Filename to short filename
         Dim lngLength As Integer
         Dim strPath As String
-        Dim lngReturn As Integer                ' Function result value
 
         strPath = New String(" "c, 256)
         ' The path goes unquoted into the MCI open command, so the short form is passed instead of
@@ -292,7 +291,7 @@ Public Class Wallpaper
             mciSendString("seek " & Me.AliasName & " to  0", 0, 0, 0)
             mciSendString("play " & Me.AliasName & " repeat", 0, 0, 0)
         End If
-        Return lngReturn
+        Return lngStatus
     End Function
 
     Public Sub StopVideo() Implements IComInterface.StopVideo

@@ -91,7 +91,16 @@ Public Class WallpaperTests
     End Sub
 
     <Fact>
-    Public Sub StopVideoWithNoVideoOpenIsHarmless()
-        Gadget().StopVideo()
+    Public Sub PlayVideoTakesTheOneDeviceUntilStopVideo()
+        Dim video As String = Path.Combine(folder, "video.mpg")
+        File.WriteAllBytes(video, New Byte(99) {})
+        Dim wallpaper As IComInterface = Gadget()
+        wallpaper.StopVideo() ' none open: harmless
+        Assert.Equal(0, wallpaper.PlayVideo(video))
+        Assert.Equal(-1, wallpaper.PlayVideo(video))
+        wallpaper.StopVideo()
+        Assert.Equal(0, wallpaper.PlayVideo(video))
+        wallpaper.StopVideo()
+        Assert.Equal(-1, wallpaper.PlayVideo(Path.Combine(folder, "missing.mpg")))
     End Sub
 End Class
