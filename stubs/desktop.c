@@ -70,7 +70,7 @@ static const char *after(char **words, int count, const char *keyword)
     return NULL;
 }
 
-int mciSendStringA(const char *command, char *answer, int answerLength, long callback)
+int mciSendStringA(const char *command, char *answer, int answerLength, int callback)
 {
     char text[1024], *words[32];
     int count = 0;
