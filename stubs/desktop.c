@@ -78,19 +78,21 @@ int mciSendStringA(const char *command, char *answer, int answerLength, int call
     for (char *word = strtok(text, " "); word && count < 32; word = strtok(NULL, " ")) words[count++] = word;
     if (count < 2) return MCIERR_UNRECOGNIZED_COMMAND;
     if (strcasecmp(words[0], "open") == 0) {
-        const char *alias = after(words, count, "alias");
+        const char *alias = after(words, count, "alias"), *type = after(words, count, "type");
+        const char *parent = after(words, count, "parent");
         struct device *device = devices;
+        if (!alias) alias = words[1];
         if (access(words[1], F_OK) != 0) return MCIERR_FILE_NOT_FOUND;
-        if (find(alias ? alias : words[1])) return MCIERR_DUPLICATE_ALIAS;
+        if (find(alias)) return MCIERR_DUPLICATE_ALIAS;
         while (device < devices + MAX_DEVICES && device->alias[0]) device++;
         if (device == devices + MAX_DEVICES) return MCIERR_OUT_OF_MEMORY;
         memset(device, 0, sizeof *device);
-        snprintf(device->alias, sizeof device->alias, "%s", alias ? alias : words[1]);
+        snprintf(device->alias, sizeof device->alias, "%s", alias);
         snprintf(device->file, sizeof device->file, "%s", words[1]);
         strcpy(device->mode, "stopped");
-        device->parent = after(words, count, "parent") ? atol(after(words, count, "parent")) : 0;
+        device->parent = parent ? atol(parent) : 0;
         fprintf(stderr, "mci: %s opened %s as %s in window %ld\n", device->alias, device->file,
-                after(words, count, "type") ? after(words, count, "type") : "?", device->parent);
+                type ? type : "?", device->parent);
         return 0;
     }
     struct device *device = find(words[1]);
