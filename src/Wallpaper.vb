@@ -118,11 +118,14 @@ Public Class Wallpaper
         Dim gr As Graphics = Graphics.FromImage(bm)
         ' Fills the whole bitmap with the desktop colour first, so bands left by letterboxing show
         ' that colour.
-        gr.FillRectangle(New SolidBrush(imgBgColor), srcR)
+        Dim brush As SolidBrush = New SolidBrush(imgBgColor)
+        gr.FillRectangle(brush, srcR)
+        brush.Dispose()
         gr.SmoothingMode = SmoothingMode.HighQuality
         gr.CompositingQuality = CompositingQuality.HighQuality
         gr.InterpolationMode = InterpolationMode.HighQualityBicubic
         gr.DrawImage(ImgToResize, destR, 0, 0, ImgToResize.Width, ImgToResize.Height, GraphicsUnit.Pixel)
+        gr.Dispose()
 
         ''' Save the bitmap image
         Dim ICI As ImageCodecInfo()
@@ -143,17 +146,19 @@ Public Class Wallpaper
             End If
         Next i
         ' When no encoder matches the description, nothing is written.
-        If JPEG IsNot Nothing Then
-            Dim eQuality As System.Drawing.Imaging.Encoder = System.Drawing.Imaging.Encoder.Quality
-            Dim myEncoderParameters As New EncoderParameters(1)
-            ' A quality of 100 is the highest JPEG setting.
-            Dim myEncoderParameter As New EncoderParameter(eQuality, 100)
-            myEncoderParameters.Param(0) = myEncoderParameter
-            bm.Save(destFile, JPEG, myEncoderParameters)
-        End If
-
-        bm.Dispose()
-        ImgToResize.Dispose()
+        Try
+            If JPEG IsNot Nothing Then
+                Dim eQuality As System.Drawing.Imaging.Encoder = System.Drawing.Imaging.Encoder.Quality
+                Dim myEncoderParameters As New EncoderParameters(1)
+                ' A quality of 100 is the highest JPEG setting.
+                Dim myEncoderParameter As New EncoderParameter(eQuality, 100)
+                myEncoderParameters.Param(0) = myEncoderParameter
+                bm.Save(destFile, JPEG, myEncoderParameters)
+            End If
+        Finally
+            bm.Dispose()
+            ImgToResize.Dispose()
+        End Try
     End Sub
 
     Public Sub CropImage(ByVal srcFile As String, ByVal destFile As String, Optional ByVal screenX As Integer = 0, Optional ByVal screenY As Integer = 0) Implements IComInterface.CropImage
@@ -210,6 +215,7 @@ Public Class Wallpaper
         gr.CompositingQuality = CompositingQuality.HighQuality
         gr.InterpolationMode = InterpolationMode.HighQualityBicubic
         gr.DrawImage(ImgToResize, r, 0, 0, ImgToResize.Width, ImgToResize.Height, GraphicsUnit.Pixel)
+        gr.Dispose()
 
         ''' Save the bitmap
         Dim ICI As ImageCodecInfo()
@@ -234,9 +240,12 @@ Public Class Wallpaper
         Dim myEncoderParameters As New EncoderParameters(1)
         Dim myEncoderParameter As New EncoderParameter(eQuality, 100)
         myEncoderParameters.Param(0) = myEncoderParameter
-        bm.Save(destFile, JPEG, myEncoderParameters)
-        bm.Dispose()
-        ImgToResize.Dispose()
+        Try
+            bm.Save(destFile, JPEG, myEncoderParameters)
+        Finally
+            bm.Dispose()
+            ImgToResize.Dispose()
+        End Try
     End Sub
 
     ''' <summary>
