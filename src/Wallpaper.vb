@@ -76,8 +76,8 @@ Public Class Wallpaper
         Dim ImgToResize As Image = Image.FromFile(srcFile)
 
         ''' compute available x and y maximum coordinates
-        Dim percentW As Double = CType(screenX, Double) / CType(ImgToResize.Width, Double)
-        Dim percentH As Double = CType(screenY, Double) / CType(ImgToResize.Height, Double)
+        Dim percentW As Double = screenX / ImgToResize.Width
+        Dim percentH As Double = screenY / ImgToResize.Height
 
         ''' Compute the size and the top left corner of the scaled image
         Dim newWidth, newHeight As Integer
@@ -170,8 +170,8 @@ Public Class Wallpaper
         Dim ImgToResize As Image = Image.FromFile(srcFile)
 
         ''' compute available x and y maximum coordinates
-        Dim percentW As Double = CType(screenX, Double) / CType(ImgToResize.Width, Double)
-        Dim percentH As Double = CType(screenY, Double) / CType(ImgToResize.Height, Double)
+        Dim percentW As Double = screenX / ImgToResize.Width
+        Dim percentH As Double = screenY / ImgToResize.Height
 
         ''' Compute the size of the image to be resized
         Dim destXleft, destYtop, newWidth, newHeight As Integer
@@ -255,7 +255,6 @@ Public Class Wallpaper
         Dim lngStatus As Integer
         Dim strCommand As String
         Dim strReturn As String
-        Dim temp As Integer
         Dim screenW, screenH As Integer
         Dim hndParent As String
 
@@ -274,11 +273,9 @@ Public Class Wallpaper
             strCommand = "put " & AliasName & " window at 0 0 " & screenW & " " & screenH
             strReturn = 0
             lngStatus = mciSendString(strCommand, strReturn, 0, 0)
-            temp = 0
         Else
-            temp = -1
+            OpenMediaFile = -1
         End If
-        OpenMediaFile = temp
     End Function
 
     Public Function PlayVideo(ByVal loadFilename As String) As Integer Implements IComInterface.PlayVideo
