@@ -128,9 +128,9 @@ Public Class Wallpaper
         gr.Dispose()
 
         ''' Save the bitmap image
-        Dim ICI As ImageCodecInfo()
-        ICI = ImageCodecInfo.GetImageEncoders()
-        Dim JPEG As ImageCodecInfo = Nothing
+        Dim imageEncoders As ImageCodecInfo()
+        imageEncoders = ImageCodecInfo.GetImageEncoders()
+        Dim imageEncoder As ImageCodecInfo = Nothing
         Dim nameImage As String
         ' The extension test is case-sensitive. Only a lowercase "bmp" ending picks the BMP
         ' encoder. Anything else is saved as JPEG.
@@ -139,21 +139,21 @@ Public Class Wallpaper
         Else
             nameImage = "JPEG"
         End If
-        For i = 0 To ICI.Length - 1
-            If ICI(i).FormatDescription.Equals(nameImage) Then
-                JPEG = ICI(i)
+        For i = 0 To imageEncoders.Length - 1
+            If imageEncoders(i).FormatDescription.Equals(nameImage) Then
+                imageEncoder = imageEncoders(i)
                 Exit For
             End If
         Next i
         ' When no encoder matches the description, nothing is written.
         Try
-            If JPEG IsNot Nothing Then
+            If imageEncoder IsNot Nothing Then
                 Dim eQuality As System.Drawing.Imaging.Encoder = System.Drawing.Imaging.Encoder.Quality
                 Dim myEncoderParameters As New EncoderParameters(1)
                 ' A quality of 100 is the highest JPEG setting.
                 Dim myEncoderParameter As New EncoderParameter(eQuality, 100)
                 myEncoderParameters.Param(0) = myEncoderParameter
-                bm.Save(destFile, JPEG, myEncoderParameters)
+                bm.Save(destFile, imageEncoder, myEncoderParameters)
             End If
         Finally
             bm.Dispose()
@@ -218,9 +218,9 @@ Public Class Wallpaper
         gr.Dispose()
 
         ''' Save the bitmap
-        Dim ICI As ImageCodecInfo()
-        ICI = ImageCodecInfo.GetImageEncoders()
-        Dim JPEG As ImageCodecInfo = Nothing
+        Dim imageEncoders As ImageCodecInfo()
+        imageEncoders = ImageCodecInfo.GetImageEncoders()
+        Dim imageEncoder As ImageCodecInfo = Nothing
         Dim i As Integer
 
         Dim nameImage As String
@@ -229,9 +229,9 @@ Public Class Wallpaper
         Else
             nameImage = "JPEG"
         End If
-        For i = 0 To ICI.Length - 1
-            If ICI(i).FormatDescription.Equals(nameImage) Then
-                JPEG = ICI(i)
+        For i = 0 To imageEncoders.Length - 1
+            If imageEncoders(i).FormatDescription.Equals(nameImage) Then
+                imageEncoder = imageEncoders(i)
                 Exit For
             End If
         Next i
@@ -241,7 +241,7 @@ Public Class Wallpaper
         Dim myEncoderParameter As New EncoderParameter(eQuality, 100)
         myEncoderParameters.Param(0) = myEncoderParameter
         Try
-            bm.Save(destFile, JPEG, myEncoderParameters)
+            bm.Save(destFile, imageEncoder, myEncoderParameters)
         Finally
             bm.Dispose()
             ImgToResize.Dispose()
